@@ -1,0 +1,138 @@
+Imports Fennoren.Shopaid.Interfaces
+Imports System.Data.SqlClient
+Imports Fennoren.Shopaid
+Imports DevExpress.XtraReports.UI
+Imports Fennoren.Shopaid.Print
+
+Public Class ShowIxtelin
+    Inherits System.Web.UI.Page
+
+    Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
+        Dim invoiceFormats As Interfaces.IInvoicePrint
+        Dim myconn As Data.Common.DbConnection
+        Dim i As Integer
+        ' errChk holds a marker for the last step reached and is appended to the error text, so a
+        ' failure can be traced to a step.
+        Dim errChk As String = ""
+        i = 0
+        Try
+            errChk = "1"
+            myconn = Web.Help.Helper.GetConnection
+            ' Opening a connection that is already open throws, so Open is called only when it is
+            ' not.
+            If myconn.State <> ConnectionState.Open Then myconn.Open()
+            ' Posted values win only when TransactionNumber is posted and non-empty; otherwise all
+            ' six come from the query string, and absent keys give Nothing.
+            If Request.Form("TransactionNumber") Is Nothing = False AndAlso Request.Form("TransactionNumber") <> "" Then
+                ViewState("PrintFormat") = Request.Form("PrintFormat")
+                ViewState("TransactionDate") = Request.Form("TransactionDate")
+                ViewState("TransactionNumber") = Request.Form("TransactionNumber")
+                ViewState("StoreCode") = Request.Form("StoreCode")
+                ViewState("TransactionSeries") = Request.Form("TransactionSeries")
+                ViewState("Type") = Request.Form("Type")
+            Else
+                ViewState("PrintFormat") = Request.QueryString("PrintFormat")
+                ViewState("TransactionDate") = Request.QueryString("TransactionDate")
+                ViewState("TransactionNumber") = Request.QueryString("TransactionNumber")
+                ViewState("StoreCode") = Request.QueryString("StoreCode")
+                ViewState("TransactionSeries") = Request.QueryString("TransactionSeries")
+                ViewState("Type") = Request.QueryString("Type")
+            End If
+            If Request.Form("TerminalNumber") Is Nothing = False Then
+                ViewState("TerminalNumber") = Request.Form("TerminalNumber")
+            Else
+                ' TerminalNumber is never read from the query string and defaults to 1.
+                ViewState("TerminalNumber") = 1
+            End If
+
+            ' Missing optional values become empty strings rather than Nothing.
+            If Request.Form("FilePath") Is Nothing = False Then
+                ViewState("FilePath") = Request.Form("FilePath")
+            Else
+                ViewState("FilePath") = ""
+            End If
+
+            If Request.Form("ImagePath") Is Nothing = False Then
+                ViewState("ImagePath") = Request.Form("ImagePath")
+            Else
+                ViewState("ImagePath") = ""
+            End If
+
+            If Request.Form("Mode") Is Nothing = False Then
+                ViewState("Mode") = Request.Form("Mode")
+            Else
+                ViewState("Mode") = ""
+            End If
+
+            If Request.Form("Type") Is Nothing = False Then
+                ViewState("Type") = Request.Form("Type")
+            Else
+                ViewState("Type") = ""
+            End If
+            If Request.Form("isTempGRN") Is Nothing = False Then
+                ViewState("isTempGRN") = Request.Form("isTempGRN")
+            Else
+                ViewState("isTempGRN") = ""
+            End If
+
+            errChk = "3"
+
+            ViewState("PrintFormat") = "Ixtelin"
+            ViewState("TransactionDate") = "2017-04-11"
+            ViewState("TransactionNumber") = 1
+            ViewState("StoreCode") = 1
+            ViewState("TransactionSeries") = "PC"
+            ViewState("FilePath") = ""
+            ViewState("ImagePath") = ""
+            ViewState("Mode") = ""
+            ViewState("Type") = "Purchase"
+            ViewState("isTempGRN") = ""
+
+            invoiceFormats = InvoiceFormatFactory.PlugFormat(ViewState("PrintFormat"))
+            errChk = "4"
+
+            With invoiceFormats
+                errChk = "5"
+                errChk = "Trandate" & CDate(ViewState("TransactionDate")) & "Trannumber" & CDate(ViewState("TransactionDate"))
+                .TransactionDate = CDate(ViewState("TransactionDate"))
+                errChk = "5.1"
+                .TransactionNumber = CInt(ViewState("TransactionNumber"))
+                errChk = "5.2"
+                .TransactionSeries = CStr(ViewState("TransactionSeries"))
+                errChk = "5.3"
+                .StoreCode = CInt(ViewState("StoreCode"))
+                errChk = "5.4"
+                .TerminalNumber = CInt(ViewState("TerminalNumber"))
+                errChk = "5.5"
+                errChk = "6"
+                ' An empty isTempGRN means False; any other text must parse as a Boolean, such as
+                ' "True", or CBool throws into the catch.
+                If ViewState("isTempGRN") <> "" Then
+                    .isTempGRN = CBool(ViewState("isTempGRN"))
+                Else
+                    .isTempGRN = False
+                End If
+                .Mode = CStr(ViewState("Mode"))
+                .Type = CStr(ViewState("Type"))
+                .FilePath = ViewState("FilePath")
+                .ImagePath = ViewState("ImagePath")
+                errChk = "7"
+                rptViewer.Report = .CreatePrint
+            End With
+        Catch ex As Exception
+            ' On any failure the viewer and both toolbars are hidden, leaving only the message and
+            ' step marker on the page.
+            rptViewer.Visible = False
+            rptToolbar.Visible = False
+            Reporttoolbar1.Visible = False
+            Response.Write(ex.Message & " OErrChk : " & errChk)
+        Finally
+            ' If GetConnection throws, myconn is still Nothing, so the close is guarded; otherwise
+            ' the connection closes whether or not the report was built.
+            If myconn Is Nothing = False Then
+                myconn.Close()
+            End If
+        End Try
+    End Sub
+
+End Class
