@@ -77,17 +77,6 @@ Public Class ShowIxtelin
 
             errChk = "3"
 
-            ViewState("PrintFormat") = "Ixtelin"
-            ViewState("TransactionDate") = "2017-04-11"
-            ViewState("TransactionNumber") = 1
-            ViewState("StoreCode") = 1
-            ViewState("TransactionSeries") = "PC"
-            ViewState("FilePath") = ""
-            ViewState("ImagePath") = ""
-            ViewState("Mode") = ""
-            ViewState("Type") = "Purchase"
-            ViewState("isTempGRN") = ""
-
             invoiceFormats = InvoiceFormatFactory.PlugFormat(ViewState("PrintFormat"))
             errChk = "4"
 
