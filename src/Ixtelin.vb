@@ -249,8 +249,8 @@ Public Class Ixtelin
             ' An empty WareHouseCode leaves WHCode unchanged: 0 on a fresh instance, or the
             ' previous call's value on a reused one. Non-numeric text throws when it is
             ' converted to Integer under Option Strict Off.
-            If StoreNode.Attributes.Item("WareHouseCode").Value <> "" Then
-                WHCode = StoreNode.Attributes.Item("WareHouseCode").Value
+            If StoreNode.Attributes("WareHouseCode").Value <> "" Then
+                WHCode = StoreNode.Attributes("WareHouseCode").Value
             End If
 
             ' When WHCode is 0 no lookup is made, and WarehouseDetails keeps its previous
@@ -364,96 +364,96 @@ Public Class Ixtelin
 
             '*******************************************************************
             Errorcheck = "StoreBrandName"
-            rep.lblStoreBrandName.Text = StoreNode.Attributes.Item("StoreBrandName").Value
+            rep.lblStoreBrandName.Text = StoreNode.Attributes("StoreBrandName").Value
             str = New StringBuilder
             Errorcheck = "Ixtelin StoreDetails"
             ' Every attribute read here must exist in the procedure's XML, even if it is
             ' empty, because a missing attribute makes .Value fail. Each part is followed by a
             ' comma, and Address2 also ends the first line.
-            If StoreNode.Attributes.Item("Address1").Value <> "" Then
-                str.Append(StoreNode.Attributes.Item("Address1").Value & ",")
+            If StoreNode.Attributes("Address1").Value <> "" Then
+                str.Append(StoreNode.Attributes("Address1").Value & ",")
             End If
-            If StoreNode.Attributes.Item("Address2").Value <> "" Then
-                str.Append(StoreNode.Attributes.Item("Address2").Value & ",")
+            If StoreNode.Attributes("Address2").Value <> "" Then
+                str.Append(StoreNode.Attributes("Address2").Value & ",")
                 str.Append(vbNewLine)
             End If
-            If StoreNode.Attributes.Item("Address3").Value <> "" Then
-                str.Append(StoreNode.Attributes.Item("Address3").Value & ",")
+            If StoreNode.Attributes("Address3").Value <> "" Then
+                str.Append(StoreNode.Attributes("Address3").Value & ",")
             End If
             ' The "City - Pincode" form needs both values. With no pincode, only the city is
             ' printed.
-            If StoreNode.Attributes.Item("CityName").Value <> "" And StoreNode.Attributes.Item("Pincode").Value <> "" Then
-                str.Append(StoreNode.Attributes.Item("CityName").Value & " - " & StoreNode.Attributes.Item("Pincode").Value)
+            If StoreNode.Attributes("CityName").Value <> "" And StoreNode.Attributes("Pincode").Value <> "" Then
+                str.Append(StoreNode.Attributes("CityName").Value & " - " & StoreNode.Attributes("Pincode").Value)
             Else
-                str.Append(StoreNode.Attributes.Item("CityName").Value)
+                str.Append(StoreNode.Attributes("CityName").Value)
             End If
-            If StoreNode.Attributes.Item("LandLine").Value <> "" Then
-                str.Append(",Phone : " & StoreNode.Attributes.Item("LandLine").Value)
+            If StoreNode.Attributes("LandLine").Value <> "" Then
+                str.Append(",Phone : " & StoreNode.Attributes("LandLine").Value)
             End If
-            If StoreNode.Attributes.Item("Email").Value <> "" Then
-                str.Append(",Email :" & StoreNode.Attributes.Item("Email").Value & ",")
+            If StoreNode.Attributes("Email").Value <> "" Then
+                str.Append(",Email :" & StoreNode.Attributes("Email").Value & ",")
             End If
             rep.lblStoreAddress.Text = str.ToString
             '*******************************************************************
             str = New StringBuilder
-            If StoreNode.Attributes.Item("TINNumber").Value <> "" Then
-                rep.lblHeaderVAT.Text = StoreNode.Attributes.Item("TINNumber").Value
+            If StoreNode.Attributes("TINNumber").Value <> "" Then
+                rep.lblHeaderVAT.Text = StoreNode.Attributes("TINNumber").Value
             End If
-            If StoreNode.Attributes.Item("CSTNumber").Value <> "" Then
-                rep.lblHeaderCST.Text = StoreNode.Attributes.Item("CSTNumber").Value
+            If StoreNode.Attributes("CSTNumber").Value <> "" Then
+                rep.lblHeaderCST.Text = StoreNode.Attributes("CSTNumber").Value
             End If
 
             Errorcheck = "Ixtelin WarehouseDetails"
             ''''----------------------------------------------------------------------
             str = New StringBuilder
-            If WHNode.Attributes.Item("Address1").Value <> "" Then
-                str.Append(WHNode.Attributes.Item("Address1").Value & ",")
+            If WHNode.Attributes("Address1").Value <> "" Then
+                str.Append(WHNode.Attributes("Address1").Value & ",")
             End If
-            If WHNode.Attributes.Item("Address2").Value <> "" Then
-                str.Append(WHNode.Attributes.Item("Address2").Value & ",")
+            If WHNode.Attributes("Address2").Value <> "" Then
+                str.Append(WHNode.Attributes("Address2").Value & ",")
                 str.Append(vbNewLine)
             End If
-            If WHNode.Attributes.Item("Address3").Value <> "" Then
-                str.Append(WHNode.Attributes.Item("Address3").Value & ",")
+            If WHNode.Attributes("Address3").Value <> "" Then
+                str.Append(WHNode.Attributes("Address3").Value & ",")
             End If
-            If WHNode.Attributes.Item("CityName").Value <> "" And WHNode.Attributes.Item("Pincode").Value <> "" Then
-                str.Append(WHNode.Attributes.Item("CityName").Value & " - " & WHNode.Attributes.Item("Pincode").Value)
+            If WHNode.Attributes("CityName").Value <> "" And WHNode.Attributes("Pincode").Value <> "" Then
+                str.Append(WHNode.Attributes("CityName").Value & " - " & WHNode.Attributes("Pincode").Value)
             Else
-                str.Append(WHNode.Attributes.Item("CityName").Value)
+                str.Append(WHNode.Attributes("CityName").Value)
             End If
-            If WHNode.Attributes.Item("LandLine").Value <> "" Then
-                str.Append(",Phone : " & WHNode.Attributes.Item("LandLine").Value)
+            If WHNode.Attributes("LandLine").Value <> "" Then
+                str.Append(",Phone : " & WHNode.Attributes("LandLine").Value)
             End If
-            If WHNode.Attributes.Item("Email").Value <> "" Then
-                str.Append(",Email :" & WHNode.Attributes.Item("Email").Value & ",")
+            If WHNode.Attributes("Email").Value <> "" Then
+                str.Append(",Email :" & WHNode.Attributes("Email").Value & ",")
             End If
             ''''----------------------------------------------------------------------
             Errorcheck = "Ixtelin SupplierDetails"
             SupplierNode = SupplierXML.SelectSingleNode("//SupplierDetails/Supplier")
             str = New StringBuilder
-            If SupplierNode.Attributes.Item("SupplierName").Value <> "" Then
-                str.Append(SupplierNode.Attributes.Item("SupplierName").Value & "," & vbNewLine)
+            If SupplierNode.Attributes("SupplierName").Value <> "" Then
+                str.Append(SupplierNode.Attributes("SupplierName").Value & "," & vbNewLine)
             End If
-            If SupplierNode.Attributes.Item("SPAddress1").Value <> "" Then
-                str.Append(SupplierNode.Attributes.Item("SPAddress1").Value & ",")
+            If SupplierNode.Attributes("SPAddress1").Value <> "" Then
+                str.Append(SupplierNode.Attributes("SPAddress1").Value & ",")
             End If
-            If SupplierNode.Attributes.Item("SPAddress2").Value <> "" Then
-                str.Append(SupplierNode.Attributes.Item("SPAddress2").Value & ",")
+            If SupplierNode.Attributes("SPAddress2").Value <> "" Then
+                str.Append(SupplierNode.Attributes("SPAddress2").Value & ",")
             End If
-            If SupplierNode.Attributes.Item("SPAddress3").Value <> "" Then
-                str.Append(SupplierNode.Attributes.Item("SPAddress3").Value & ",")
+            If SupplierNode.Attributes("SPAddress3").Value <> "" Then
+                str.Append(SupplierNode.Attributes("SPAddress3").Value & ",")
             End If
-            If SupplierNode.Attributes.Item("SPCityName").Value <> "" And SupplierNode.Attributes.Item("SPPinCode").Value <> "" Then
-                str.Append(SupplierNode.Attributes.Item("SPCityName").Value & " - " & SupplierNode.Attributes.Item("SPPinCode").Value & ".")
+            If SupplierNode.Attributes("SPCityName").Value <> "" And SupplierNode.Attributes("SPPinCode").Value <> "" Then
+                str.Append(SupplierNode.Attributes("SPCityName").Value & " - " & SupplierNode.Attributes("SPPinCode").Value & ".")
             Else
-                str.Append(SupplierNode.Attributes.Item("SPCityName").Value)
+                str.Append(SupplierNode.Attributes("SPCityName").Value)
             End If
             rep.cellSupAddress.Text = str.ToString
-            If SupplierNode.Attributes.Item("SPMobile").Value <> "" Then
-                rep.cellSupPhone.Text = SupplierNode.Attributes.Item("SPMobile").Value
+            If SupplierNode.Attributes("SPMobile").Value <> "" Then
+                rep.cellSupPhone.Text = SupplierNode.Attributes("SPMobile").Value
             End If
-            If SupplierNode.Attributes.Item("TDTINNumber").Value <> "" Then
-                rep.cellSupTIN.Text = SupplierNode.Attributes.Item("TDTINNumber").Value
+            If SupplierNode.Attributes("TDTINNumber").Value <> "" Then
+                rep.cellSupTIN.Text = SupplierNode.Attributes("TDTINNumber").Value
             End If
             If DSHeader.Tables(0).Rows(0).Item("LRNumber") <> "" Then
                 rep.cellLRNo.Text = DSHeader.Tables(0).Rows(0).Item("LRNumber")
@@ -516,7 +516,7 @@ Public Class Ixtelin
             End If
 
             ' The value is appended to the label's design text, so that text acts as a prefix.
-            rep.lblFooterStoreBrandName.text = rep.lblFooterStoreBrandName.text & StoreNode.Attributes.Item("StoreBrandName").Value
+            rep.lblFooterStoreBrandName.text = rep.lblFooterStoreBrandName.text & StoreNode.Attributes("StoreBrandName").Value
 
             rep.lblUser.Text = DSHeader.Tables(0).Rows(0).Item("UserName")
             rep.cellSupRemark.Text = DSHeader.Tables(0).Rows(0).Item("Remarks")
