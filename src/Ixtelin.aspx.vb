@@ -67,7 +67,7 @@ Public Class ShowIxtelin
             If Request.Form("Type") Is Nothing = False Then
                 ViewState("Type") = Request.Form("Type")
             Else
-                ViewState("Type") = ""
+                ViewState("Type") = If(ViewState("Type"), "")
             End If
             If Request.Form("isTempGRN") Is Nothing = False Then
                 ViewState("isTempGRN") = Request.Form("isTempGRN")

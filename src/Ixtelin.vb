@@ -253,12 +253,14 @@ Public Class Ixtelin
                 WHCode = StoreNode.Attributes("WareHouseCode").Value
             End If
 
-            ' When WHCode is 0 no lookup is made, and WarehouseDetails keeps its previous
-            ' value.
+            ' When WHCode is 0 the store has no warehouse of its own, and the store's details
+            ' stand for it.
             If WHCode <> 0 Then
                 ' Warehouse details come from the same store procedure, called with the
                 ' warehouse code.
                 WarehouseDetails = Web.Help.Helper.GetResult4StoredProcedure("ssp_GetStoreDetails4PrintOut", WHCode)
+            Else
+                WarehouseDetails = StoreDetails
             End If
             If WarehouseDetails.Contains("<StoreDetails>") Then
                 WHXML = New Xml.XmlDocument
@@ -429,31 +431,34 @@ Public Class Ixtelin
             End If
             ''''----------------------------------------------------------------------
             Errorcheck = "Ixtelin SupplierDetails"
-            SupplierNode = SupplierXML.SelectSingleNode("//SupplierDetails/Supplier")
-            str = New StringBuilder
-            If SupplierNode.Attributes("SupplierName").Value <> "" Then
-                str.Append(SupplierNode.Attributes("SupplierName").Value & "," & vbNewLine)
-            End If
-            If SupplierNode.Attributes("SPAddress1").Value <> "" Then
-                str.Append(SupplierNode.Attributes("SPAddress1").Value & ",")
-            End If
-            If SupplierNode.Attributes("SPAddress2").Value <> "" Then
-                str.Append(SupplierNode.Attributes("SPAddress2").Value & ",")
-            End If
-            If SupplierNode.Attributes("SPAddress3").Value <> "" Then
-                str.Append(SupplierNode.Attributes("SPAddress3").Value & ",")
-            End If
-            If SupplierNode.Attributes("SPCityName").Value <> "" And SupplierNode.Attributes("SPPinCode").Value <> "" Then
-                str.Append(SupplierNode.Attributes("SPCityName").Value & " - " & SupplierNode.Attributes("SPPinCode").Value & ".")
-            Else
-                str.Append(SupplierNode.Attributes("SPCityName").Value)
-            End If
-            rep.cellSupAddress.Text = str.ToString
-            If SupplierNode.Attributes("SPMobile").Value <> "" Then
-                rep.cellSupPhone.Text = SupplierNode.Attributes("SPMobile").Value
-            End If
-            If SupplierNode.Attributes("TDTINNumber").Value <> "" Then
-                rep.cellSupTIN.Text = SupplierNode.Attributes("TDTINNumber").Value
+            ' A header with no supplier code leaves the supplier block as designed.
+            If SupplierDetails <> "" Then
+                SupplierNode = SupplierXML.SelectSingleNode("//SupplierDetails/Supplier")
+                str = New StringBuilder
+                If SupplierNode.Attributes("SupplierName").Value <> "" Then
+                    str.Append(SupplierNode.Attributes("SupplierName").Value & "," & vbNewLine)
+                End If
+                If SupplierNode.Attributes("SPAddress1").Value <> "" Then
+                    str.Append(SupplierNode.Attributes("SPAddress1").Value & ",")
+                End If
+                If SupplierNode.Attributes("SPAddress2").Value <> "" Then
+                    str.Append(SupplierNode.Attributes("SPAddress2").Value & ",")
+                End If
+                If SupplierNode.Attributes("SPAddress3").Value <> "" Then
+                    str.Append(SupplierNode.Attributes("SPAddress3").Value & ",")
+                End If
+                If SupplierNode.Attributes("SPCityName").Value <> "" And SupplierNode.Attributes("SPPinCode").Value <> "" Then
+                    str.Append(SupplierNode.Attributes("SPCityName").Value & " - " & SupplierNode.Attributes("SPPinCode").Value & ".")
+                Else
+                    str.Append(SupplierNode.Attributes("SPCityName").Value)
+                End If
+                rep.cellSupAddress.Text = str.ToString
+                If SupplierNode.Attributes("SPMobile").Value <> "" Then
+                    rep.cellSupPhone.Text = SupplierNode.Attributes("SPMobile").Value
+                End If
+                If SupplierNode.Attributes("TDTINNumber").Value <> "" Then
+                    rep.cellSupTIN.Text = SupplierNode.Attributes("TDTINNumber").Value
+                End If
             End If
             If DSHeader.Tables(0).Rows(0).Item("LRNumber") <> "" Then
                 rep.cellLRNo.Text = DSHeader.Tables(0).Rows(0).Item("LRNumber")
@@ -629,7 +634,7 @@ Public Class Ixtelin
             Throw New ApplicationException(ex.Message & " Errorcheck - " & Errorcheck)
         Finally
             ' The connection is closed whether the report was built or the build failed.
-            If Con.State <> ConnectionState.Closed Then
+            If Con IsNot Nothing AndAlso Con.State <> ConnectionState.Closed Then
                 Con.Close()
             End If
         End Try

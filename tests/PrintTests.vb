@@ -15,7 +15,7 @@ Public Class PrintTests
         Exec("DELETE FROM Tax WHERE TaxCode IN (901, 902)")
         Exec("INSERT INTO Setup SELECT 'Test Client' WHERE NOT EXISTS (SELECT 1 FROM Setup)")
         Exec("INSERT INTO Store VALUES (901, 'Test Store', '1 Main Road', 'Block A', '', 'Chennai', '600001', '044-1234', 'store@test.in', 'TIN901', 'CST901', 902, 2)," &
-             " (902, 'Test Warehouse', 'Dock 4', '', '', 'Chennai', '', '', '', '', '', 902, 2)," &
+             " (902, 'Test Warehouse', 'Dock 4', '', '', 'Chennai', '', '', '', '', '', NULL, 2)," &
              " (903, 'Option Store', '2 Side Road', '', '', 'Madurai', '', '', '', '', '', 902, 2)")
         Exec("INSERT INTO Options VALUES (903, 'InvoicePrintHeaderMessage1', 'Goods Inward'), (903, 'PurchaseReturnPrintHeader', 'debit memo'), (903, 'Precision', '2')")
         Exec("INSERT INTO Supplier VALUES ('T1', 'Acme & Sons', '5 Mill St', '', '', 'Salem', '636001', '98400', 'SUPTIN')")
@@ -81,9 +81,21 @@ Public Class PrintTests
     Public Sub QueryStringServesWhenNoNumberIsPosted()
         AddPurchase(901, 3, 3)
         Using Client As New Net.WebClient
-            Dim Html As String = Client.DownloadString(Page & "?PrintFormat=Ixtelin&TransactionDate=2017-04-11&TransactionNumber=3&StoreCode=901&TransactionSeries=TS")
+            Dim Html As String = Client.DownloadString(Page & "?PrintFormat=Ixtelin&TransactionDate=2017-04-11&TransactionNumber=3&StoreCode=901&TransactionSeries=TS&Type=Purchase%20Copy")
             Assert.Contains("<td>TS3</td>", Html)
+            Assert.Contains("<div>GRN Copy</div>", Html)
         End Using
+    End Sub
+
+    <Fact>
+    Public Sub StoreWithoutWarehouseAndGrnWithoutSupplierStillPrint()
+        AddPurchase(902, 30, 3)
+        Assert.Contains("<div>Test Warehouse</div>", Print(902, 30))
+        AddPurchase(901, 31, 3)
+        Exec("UPDATE GRNHeader SET SupplierCode = NULL WHERE StoreCode = 901 AND GRNSeries = 'TS' AND GRNNumber = 31")
+        Dim Html As String = Print(901, 31)
+        Assert.Contains("<td>TS31</td>", Html)
+        Assert.DoesNotContain("Acme", Html)
     End Sub
 
     <Theory>
