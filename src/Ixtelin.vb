@@ -67,8 +67,8 @@ Public Class Ixtelin
     Dim WarehouseDetails As String
     Private PrecisionValue As String
     Private PrecisionText As String
-    Private PreciosionDataBind As String
-    Private PrecisionrXtraReports As String
+    Private PrecisionDataBind As String
+    Private Precision4XtraReports As String
     Private Summary As DevExpress.XtraReports.UI.XRSummary
     Private GHB As Boolean
 #End Region
@@ -108,11 +108,11 @@ Public Class Ixtelin
             Errorcheck = "Ixtelin Precision Values"
             PrecisionText = Web.Help.Helper.GetPrecision4FormatFnc(2)
             PrecisionValue = Web.Help.Helper.GetPrecision4Reports()
-            PreciosionDataBind = Web.Help.Helper.GetPrecision4FormatFnc(Web.Help.Helper.GetOptionValue4ParamKey("Precision", Print_StoreCode, Con, Nothing))
+            PrecisionDataBind = Web.Help.Helper.GetPrecision4FormatFnc(Web.Help.Helper.GetOptionValue4ParamKey("Precision", Print_StoreCode, Con, Nothing))
             PrecisionText1 = Web.Help.Helper.GetPrecision4FormatFnc(Web.Help.Helper.GetOptionValue4ParamKey("Precision", Print_StoreCode, Con, Nothing))
             PrecisionText2 = Web.Help.Helper.GetPrecision4FormatFnc(Web.Help.Helper.GetOptionValue4ParamKey("Precision4Quantity", Print_StoreCode, Con, Nothing))
             PrecisionText3 = Web.Help.Helper.GetPrecision4FormatFnc(Web.Help.Helper.GetWebSettingsOptionValue("Precision4Cost", Print_StoreCode, Con, Nothing))
-            PrecisionrXtraReports = Web.Help.Helper.GetPrecision4XtraReports(Con, Print_StoreCode, Nothing, False, Nothing, False, Nothing)
+            Precision4XtraReports = Web.Help.Helper.GetPrecision4XtraReports(Con, Print_StoreCode, Nothing, False, Nothing, False, Nothing)
             store = New Store("StoreCode=" & Print_StoreCode, Con)
             rep = New RPOIxtelin
             ' Line amounts use the precision from the store record. The tax breakup uses the
