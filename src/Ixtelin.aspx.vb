@@ -10,11 +10,9 @@ Public Class ShowIxtelin
     Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
         Dim invoiceFormats As Interfaces.IInvoicePrint
         Dim myconn As Data.Common.DbConnection
-        Dim i As Integer
         ' errChk holds a marker for the last step reached and is appended to the error text, so a
         ' failure can be traced to a step.
         Dim errChk As String = ""
-        i = 0
         Try
             errChk = "1"
             myconn = Web.Help.Helper.GetConnection
@@ -23,7 +21,7 @@ Public Class ShowIxtelin
             If myconn.State <> ConnectionState.Open Then myconn.Open()
             ' Posted values win only when TransactionNumber is posted and non-empty; otherwise all
             ' six come from the query string, and absent keys give Nothing.
-            If Request.Form("TransactionNumber") Is Nothing = False AndAlso Request.Form("TransactionNumber") <> "" Then
+            If Request.Form("TransactionNumber") IsNot Nothing AndAlso Request.Form("TransactionNumber") <> "" Then
                 ViewState("PrintFormat") = Request.Form("PrintFormat")
                 ViewState("TransactionDate") = Request.Form("TransactionDate")
                 ViewState("TransactionNumber") = Request.Form("TransactionNumber")
@@ -38,7 +36,7 @@ Public Class ShowIxtelin
                 ViewState("TransactionSeries") = Request.QueryString("TransactionSeries")
                 ViewState("Type") = Request.QueryString("Type")
             End If
-            If Request.Form("TerminalNumber") Is Nothing = False Then
+            If Request.Form("TerminalNumber") IsNot Nothing Then
                 ViewState("TerminalNumber") = Request.Form("TerminalNumber")
             Else
                 ' TerminalNumber is never read from the query string and defaults to 1.
@@ -46,30 +44,30 @@ Public Class ShowIxtelin
             End If
 
             ' Missing optional values become empty strings rather than Nothing.
-            If Request.Form("FilePath") Is Nothing = False Then
+            If Request.Form("FilePath") IsNot Nothing Then
                 ViewState("FilePath") = Request.Form("FilePath")
             Else
                 ViewState("FilePath") = ""
             End If
 
-            If Request.Form("ImagePath") Is Nothing = False Then
+            If Request.Form("ImagePath") IsNot Nothing Then
                 ViewState("ImagePath") = Request.Form("ImagePath")
             Else
                 ViewState("ImagePath") = ""
             End If
 
-            If Request.Form("Mode") Is Nothing = False Then
+            If Request.Form("Mode") IsNot Nothing Then
                 ViewState("Mode") = Request.Form("Mode")
             Else
                 ViewState("Mode") = ""
             End If
 
-            If Request.Form("Type") Is Nothing = False Then
+            If Request.Form("Type") IsNot Nothing Then
                 ViewState("Type") = Request.Form("Type")
             Else
                 ViewState("Type") = If(ViewState("Type"), "")
             End If
-            If Request.Form("isTempGRN") Is Nothing = False Then
+            If Request.Form("isTempGRN") IsNot Nothing Then
                 ViewState("isTempGRN") = Request.Form("isTempGRN")
             Else
                 ViewState("isTempGRN") = ""
@@ -118,7 +116,7 @@ Public Class ShowIxtelin
         Finally
             ' If GetConnection throws, myconn is still Nothing, so the close is guarded; otherwise
             ' the connection closes whether or not the report was built.
-            If myconn Is Nothing = False Then
+            If myconn IsNot Nothing Then
                 myconn.Close()
             End If
         End Try
