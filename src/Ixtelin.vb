@@ -79,23 +79,16 @@ Public Class Ixtelin
     Public Function CreatePrint() As Object Implements IInvoicePrint.CreatePrint
         Dim DSReport As DataSet
         Dim DSHeader, DSDetail As DataSet
-        Dim Count As Integer = 0
         Dim ReportTitle As Object
         Dim GRNTransid As Integer
-        Dim transid As Integer = 0
-        Dim PrecisionText1, PrecisionText2, PrecisionText3, PrecisionText4, PrecisionText5 As String
+        Dim PrecisionText1, PrecisionText2, PrecisionText3 As String
         Dim ReportHeading As Object
-        Dim PrecisionText6 As String
-        Dim PrecisionText7 As String
         Dim rep As RPOIxtelin
         Dim str As StringBuilder = Nothing
         Dim store As Store
         Dim invoiceDateStr As String
-        Dim ReportType As String
-        Dim ClientName, Precision4FormatTextFlg As String
-        ReportType = "Ixtelin"
+        Dim Precision4FormatTextFlg As String
         Precision4FormatTextFlg = "1"
-        Dim AlternateProductCodeTitle As String = ""
         Try
             'Connection
             Errorcheck = "Connection"
@@ -218,7 +211,6 @@ Public Class Ixtelin
                 DSDetail.Tables(0).Rows(rowindex).Item("Amount") = Format(DSDetail.Tables(0).Rows(rowindex).Item("Quantity") * DSDetail.Tables(0).Rows(rowindex).Item("PurchasePrice"), Precision4FormatTextFlg)
             Next
             DSDetail.AcceptChanges()
-            Dim invoiceAmount As Double = 0
             SupplierDetails = ""
             '*******************************************************************************************************************************
             If DSHeader.Tables(0).Rows.Count > 0 AndAlso DSHeader.Tables(0).Rows(0).Item("SupplierCode") <> "" Then
@@ -535,7 +527,6 @@ Public Class Ixtelin
             ' two PTax texts, it produces two rows, and each of them sums every line with that
             ' code.
             Dim dtTax As DataTable = dv.ToTable(True, "PurchaseTaxCode", "PTax")
-            Dim taxcode As String
             Dim taxvalue, basicamount As Decimal
             Dim I, J As Integer
 
@@ -567,8 +558,6 @@ Public Class Ixtelin
             Next
             Taxtable.AcceptChanges()
             Errorcheck = "29"
-            Dim fontfaml As String = "Tahoma"
-            Dim fontsize As Integer = 8
             Dim TaxFont As New Font("Tahoma", 8.25, FontStyle.Regular)
             Errorcheck = "30"
             ' The first tax row fills the row laid out in the designer. Each further row is
@@ -664,7 +653,7 @@ Public Class Ixtelin
 
             Dim elem As Xml.XmlElement
             Dim Out As String
-            Dim PrecisionText1, PrecisionText2, PrecisionText3, PrecisionText4, Precision4FormatTextFlg, X, StorePrecision As String
+            Dim PrecisionText1, PrecisionText2, PrecisionText3, PrecisionText4, X, StorePrecision As String
             'Precision4Quantity
             X = Convert.ToString(Helper.GetOptionValue4ParamKey("Precision4Quantity", ParamTable("SCode"), Con, Nothing))
             If X = "" Then X = "0"
